@@ -90,7 +90,7 @@ Public Class Common
     ''' The first name containing + &amp; # or % sets ERR_NOTVALIDCHARACTERS and throws. If nothing
     ''' catches it, the global handler replaces the code with ERR_GENERIC.
     ''' </summary>
-    Public Shared Sub CheckName(ByVal objectName() As String)
+    Public Shared Sub CheckName(ByVal ParamArray objectName() As String)
         For Each name As String In objectName
             Dim nameABS() As String = {"+", "&", "#", "%"}
             For Each nameRel As String In nameABS

@@ -21,7 +21,7 @@ Public Class SDK
     ' Download files http
     Public Shared Sub DownloadFile(ByVal remoteurl As String, ByVal localpath As String)
         ' Calls _TimerCallBack every 2 s after an initial 2 s. It is disposed on every exit path.
-        Dim timer As New Threading.Timer(AddressOf _TimerCallBack, Nothing, 2000, 2000)
+        Dim timer As New Threading.Timer(_TimerCallBack, Nothing, 2000, 2000)
         Dim request As HttpWebRequest = DirectCast(WebRequest.Create(remoteurl), HttpWebRequest)
         request.KeepAlive = False
         request.Timeout = 10 * 1000
@@ -77,7 +77,7 @@ Public Class SDK
     End Sub
     ' Upload files http
     Public Shared Sub UploadFile(ByVal localpath As String, ByVal remoteurl As String)
-        Dim timer As New Threading.Timer(AddressOf _TimerCallBack, Nothing, 2000, 2000)
+        Dim timer As New Threading.Timer(_TimerCallBack, Nothing, 2000, 2000)
         Dim writeFile As New FileStream(localpath, FileMode.Open)
         Dim boundary = "----------------------------" + System.DateTime.Now.Ticks.ToString("x")
         Dim request As HttpWebRequest = DirectCast(WebRequest.Create(remoteurl), HttpWebRequest)
