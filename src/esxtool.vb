@@ -238,7 +238,7 @@ Public Class Esxtool
                 Next
 
             Case "restore"
-                Log.Operation(ESX_RES_START & "|" & cli_vmname)
+                Log.Operation(ESX_RES_START & "|" & cb.get_option("vmname"))
 
                 Dim cli_parameters(4) As String
                 cli_parameters(0) = cb.get_option("vmname")
