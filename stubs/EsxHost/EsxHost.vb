@@ -181,7 +181,7 @@ Module EsxHost
             Case "info.progress"
                 Return 100
             Case "info.result"
-                Return If(e.@result Is Nothing, Nothing, Mor(El(e.@result)))
+                Return Mor(El(e.@result))
             Case "info.error"
                 Return New LocalizedMethodFault With {.localizedMessage = e.@error}
             Case Else
