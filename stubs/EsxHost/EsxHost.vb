@@ -40,29 +40,47 @@ Module EsxHost
         Console.WriteLine("Serving " & root)
         While True
             Dim c = listener.GetContext()
-            Try
-                Handle(c)
-            Catch ex As Exception
-                Try
-                    c.Response.StatusCode = 500
-                    Dim message = Text.Encoding.UTF8.GetBytes(ex.Message)
-                    c.Response.OutputStream.Write(message, 0, message.Length)
-                Catch
-                End Try
-            End Try
-            Try
-                c.Response.Close()
-            Catch
-            End Try
+            Call New Threading.Thread(Sub() Serve(c)).Start()
         End While
     End Sub
 
-    Private Sub Handle(c As HttpListenerContext)
+    ''' <summary>
+    ''' Answers on a thread of its own, so that a file is streamed while other requests go on; the
+    ''' inventory is read and written by one request at a time.
+    ''' </summary>
+    Private Sub Serve(c As HttpListenerContext)
+        Try
+            Dim data As Stream
+            SyncLock nonces
+                data = Handle(c)
+            End SyncLock
+            If data IsNot Nothing Then
+                ' Streamed as read, so the reply carries no length.
+                Using data
+                    data.CopyTo(c.Response.OutputStream)
+                End Using
+            End If
+        Catch ex As Exception
+            Try
+                c.Response.StatusCode = 500
+                Dim message = Text.Encoding.UTF8.GetBytes(ex.Message)
+                c.Response.OutputStream.Write(message, 0, message.Length)
+            Catch
+            End Try
+        End Try
+        Try
+            c.Response.Close()
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>Answers the request, or gives the file that a /folder GET asks for.</summary>
+    Private Function Handle(c As HttpListenerContext) As Stream
         inv = XDocument.Load(invFile)
         Dim id = CType(c.User.Identity, HttpListenerBasicIdentity)
         If id.Name <> inv.Root.@user OrElse id.Password <> inv.Root.@password Then
             c.Response.StatusCode = 401
-            Return
+            Return Nothing
         End If
         Dim p = c.Request.Url.AbsolutePath, q = c.Request.QueryString
         If p = "/sdk" Then
@@ -80,9 +98,7 @@ Module EsxHost
             ElseIf Not File.Exists(f) Then
                 c.Response.StatusCode = 404
             Else
-                Dim data = File.ReadAllBytes(f)
-                c.Response.ContentLength64 = data.Length
-                c.Response.OutputStream.Write(data, 0, data.Length)
+                Return File.OpenRead(f)
             End If
         ElseIf q("moid") = "ServiceInstance" Then
             Page(c, "<version>" & inv.Root.@version & "</version><apiType>" & inv.Root.@apiType & "</apiType>")
@@ -94,7 +110,8 @@ Module EsxHost
         Else
             FileManager(c, q("method"))
         End If
-    End Sub
+        Return Nothing
+    End Function
 
     Private Sub Page(c As HttpListenerContext, body As String)
         Dim data = Text.Encoding.UTF8.GetBytes("<html><body>" & body & "</body></html>")
