@@ -196,58 +196,63 @@ Public Class Backup
         Next
         Log.Operation("DVM" & "|" & CStr(iCountDiskFiles) & "|" & temp.Trim(";"))
 
-        For i As Integer = 0 To disksArrayList.Count - 1
-            If abortCheck Then Exit Sub
-            'Retrieving info from each file
-            sDirectoryDiskName = disksArrayList(i).Substring(disksArrayList(i).LastIndexOf("]") + 2, disksArrayList(i).LastIndexOf("/") - disksArrayList(i).LastIndexOf("]") - 2)
-            ' Example: "[ds1] vm/vm-000001.vmdk" gives datastore "ds1" and directory "vm".
-            sDatastoreDisk = disksArrayList(i).ToString.Substring(1, disksArrayList(i).ToString.IndexOf("]") - 1)
-            CheckName(strHost, sDirectoryDiskName, GetFileName(disksArrayList(i)), sDatacenter, sDatastoreDisk)
-            url = "https://" & strHost & "/folder/" & sDirectoryDiskName & "/" & GetFileName(disksArrayList(i)) & "?dcPath=" & sDatacenter & "&dsName=" & sDatastoreDisk
-            SDK.DownloadFile(url, sBackupPath & "\" & GetFileName(disksArrayList(i)))
-            dsXML.Tables(cli_vmname).Rows.Add(New String() {GetFileName(disksArrayList(i)), sDatastoreDisk, sDatacenter})
-            'If we download a vmdk file, we need to patch it with the parent hint for the backup VM.
-            If GetFileName(disksArrayList(i)).EndsWith("vmdk") Then
+        Try
+            For i As Integer = 0 To disksArrayList.Count - 1
                 If abortCheck Then Exit Sub
-                'Initializing variables
-                reader = File.OpenText(sBackupPath & "\" & GetFileName(disksArrayList(i)))
-                Dim line As String = String.Empty
-                Dim fileSearch As String = String.Empty
-                Dim diskFile As String = String.Empty
-                Dim found As Boolean = False
-                'Fin initializing variables
-                reader.ReadLine()
-                ' Scans the descriptor header. If the marker is missing, ReadLine returns Nothing
-                ' and the exception is reported by the caller.
-                While Not line.Contains("# Extent description")
-                    If line.Contains("parentFileNameHint") Then
-                        ' Keeps the text between the first and last quote, so the parent path
-                        ' becomes a bare name that resolves inside the backup folder.
-                        fileSearch = line.Substring(line.IndexOf(ControlChars.Quote) + 1, line.LastIndexOf(ControlChars.Quote) - line.IndexOf(ControlChars.Quote) - 1)
-                        diskFile = fileSearch
-                        fileSearch = "parentFileNameHint=" & ControlChars.Quote & fileSearch & ControlChars.Quote
-                        diskFile = "parentFileNameHint=" & ControlChars.Quote & GetFileName(diskFile) & ControlChars.Quote
-                        found = True
+                'Retrieving info from each file
+                sDirectoryDiskName = disksArrayList(i).Substring(disksArrayList(i).LastIndexOf("]") + 2, disksArrayList(i).LastIndexOf("/") - disksArrayList(i).LastIndexOf("]") - 2)
+                ' Example: "[ds1] vm/vm-000001.vmdk" gives datastore "ds1" and directory "vm".
+                sDatastoreDisk = disksArrayList(i).ToString.Substring(1, disksArrayList(i).ToString.IndexOf("]") - 1)
+                CheckName(strHost, sDirectoryDiskName, GetFileName(disksArrayList(i)), sDatacenter, sDatastoreDisk)
+                url = "https://" & strHost & "/folder/" & sDirectoryDiskName & "/" & GetFileName(disksArrayList(i)) & "?dcPath=" & sDatacenter & "&dsName=" & sDatastoreDisk
+                SDK.DownloadFile(url, sBackupPath & "\" & GetFileName(disksArrayList(i)))
+                dsXML.Tables(cli_vmname).Rows.Add(New String() {GetFileName(disksArrayList(i)), sDatastoreDisk, sDatacenter})
+                'If we download a vmdk file, we need to patch it with the parent hint for the backup VM.
+                If GetFileName(disksArrayList(i)).EndsWith("vmdk") Then
+                    If abortCheck Then Exit Sub
+                    'Initializing variables
+                    reader = File.OpenText(sBackupPath & "\" & GetFileName(disksArrayList(i)))
+                    Dim line As String = String.Empty
+                    Dim fileSearch As String = String.Empty
+                    Dim diskFile As String = String.Empty
+                    Dim found As Boolean = False
+                    'Fin initializing variables
+                    reader.ReadLine()
+                    ' Scans the descriptor header. If the marker is missing, ReadLine returns Nothing
+                    ' and the exception is reported by the caller.
+                    While Not line.Contains("# Extent description")
+                        If line.Contains("parentFileNameHint") Then
+                            ' Keeps the text between the first and last quote, so the parent path
+                            ' becomes a bare name that resolves inside the backup folder.
+                            fileSearch = line.Substring(line.IndexOf(ControlChars.Quote) + 1, line.LastIndexOf(ControlChars.Quote) - line.IndexOf(ControlChars.Quote) - 1)
+                            diskFile = fileSearch
+                            fileSearch = "parentFileNameHint=" & ControlChars.Quote & fileSearch & ControlChars.Quote
+                            diskFile = "parentFileNameHint=" & ControlChars.Quote & GetFileName(diskFile) & ControlChars.Quote
+                            found = True
+                        End If
+                        line = reader.ReadLine
+                    End While
+                    ' Despite its name, this holds the first extent line, for example RW 41943040 VMFS
+                    ' "vm-flat.vmdk". The quoted part is the file fetched below.
+                    parentFileNameHint = reader.ReadLine
+                    reader.Close()
+                    'If we find parentFileNameHint, we replace it and then we download the parent file.
+                    If found = True Then
+                        ReplaceString(sBackupPath & "\" & GetFileName(disksArrayList(i)), fileSearch, diskFile)
                     End If
-                    line = reader.ReadLine
-                End While
-                ' Despite its name, this holds the first extent line, for example RW 41943040 VMFS
-                ' "vm-flat.vmdk". The quoted part is the file fetched below.
-                parentFileNameHint = reader.ReadLine
-                reader.Close()
-                'If we find parentFileNameHint, we replace it and then we download the parent file.
-                If found = True Then
-                    ReplaceString(sBackupPath & "\" & GetFileName(disksArrayList(i)), fileSearch, diskFile)
+                    If abortCheck Then Exit Sub
+                    parentFileNameHint = parentFileNameHint.Substring(parentFileNameHint.IndexOf(ControlChars.Quote) + 1, parentFileNameHint.LastIndexOf(ControlChars.Quote) - parentFileNameHint.IndexOf(ControlChars.Quote) - 1)
+                    CheckName(strHost, sDirectoryDiskName, parentFileNameHint, sDatacenter, sDatastoreDisk)
+                    url = "https://" & strHost & "/folder/" & sDirectoryDiskName & "/" & parentFileNameHint & "?dcPath=" & sDatacenter & "&dsName=" & sDatastoreDisk
+                    SDK.DownloadFile(url, sBackupPath & "\" & parentFileNameHint)
+                    dsXML.Tables(cli_vmname).Rows.Add(New String() {parentFileNameHint, sDatastoreDisk, sDatacenter})
                 End If
-                If abortCheck Then Exit Sub
-                parentFileNameHint = parentFileNameHint.Substring(parentFileNameHint.IndexOf(ControlChars.Quote) + 1, parentFileNameHint.LastIndexOf(ControlChars.Quote) - parentFileNameHint.IndexOf(ControlChars.Quote) - 1)
-                CheckName(strHost, sDirectoryDiskName, parentFileNameHint, sDatacenter, sDatastoreDisk)
-                url = "https://" & strHost & "/folder/" & sDirectoryDiskName & "/" & parentFileNameHint & "?dcPath=" & sDatacenter & "&dsName=" & sDatastoreDisk
-                SDK.DownloadFile(url, sBackupPath & "\" & parentFileNameHint)
-                dsXML.Tables(cli_vmname).Rows.Add(New String() {parentFileNameHint, sDatastoreDisk, sDatacenter})
-            End If
-        Next
-        threadKeepAlive.Abort()
+            Next
+        Finally
+            ' Also on an abort or an error, so no keep-alive thread or descriptor is left open.
+            threadKeepAlive.Abort()
+            If reader IsNot Nothing Then reader.Close()
+        End Try
     End Sub
 
     Private Shared Function WaitForSnapTask(ByVal _snapTaskMor As ManagedObjectReference, _
@@ -334,123 +339,125 @@ Public Class Backup
             Exit Sub
         End Try
 
-        serviceContent = Esxtool.cb.getConnection()._sic.about.fullName
-        If abortCheck Then Exit Sub
-        Log.Operation("CEF" & "|" & cli_url.Host & "|" & serviceContent)
+        Try
+            serviceContent = Esxtool.cb.getConnection()._sic.about.fullName
+            If abortCheck Then Exit Sub
+            Log.Operation("CEF" & "|" & cli_url.Host & "|" & serviceContent)
 
-        If abortCheck Then Exit Sub
-        Log.Operation("SVM" & "|" & cli_vmname)
-        ' Returns Nothing when no VM has this name, which is reported as error 3.
-        Dim vmMor As ManagedObjectReference = cb.getServiceUtil().GetDecendentMoRef(Nothing, "VirtualMachine", cli_vmname)
-        sVersion = ""
-        If abortCheck Then Exit Sub
-        If vmMor Is Nothing Then
-            Log.Operation("OER" & "|" & CStr(3) & "|" & cli_vmname)
-            iErrorType = 3
-            Exit Sub
-        End If
-
-        sVersion = cb.getServiceUtil().GetDynamicProperty(vmMor, "config.version").ToString
-        Log.Operation("VMF" & "|" & cli_vmname & "|" & sVersion)
-
-        If abortCheck Then Exit Sub
-        Log.Operation("DSU" & "|" & groupName)
-
-        'Checking the tree if there is an old snapshot with the same name that we're going to use.
-        'That happens, for example, if the program has crashed while creating the snapshot.
-        Dim VmSnapInfo As VirtualMachineSnapshotInfo = cb.getServiceUtil().GetDynamicProperty(vmMor, "snapshot")
-        ' Removes a leftover snapshot with the backup's name. It checks the first root snapshot
-        ' and then only the first child at each level.
-        If Not VmSnapInfo Is Nothing Then
-            If VmSnapInfo.rootSnapshotList(0).name = "UraniumBackup" Then
-                taskMoRef = cb.getConnection()._service.RemoveSnapshot_Task(VmSnapInfo.rootSnapshotList(0).snapshot, False)
-                If (WaitForSnapTask(taskMoRef, "delete") = False) Then
-                    Exit Sub
-                End If
+            If abortCheck Then Exit Sub
+            Log.Operation("SVM" & "|" & cli_vmname)
+            ' Returns Nothing when no VM has this name, which is reported as error 3.
+            Dim vmMor As ManagedObjectReference = cb.getServiceUtil().GetDecendentMoRef(Nothing, "VirtualMachine", cli_vmname)
+            sVersion = ""
+            If abortCheck Then Exit Sub
+            If vmMor Is Nothing Then
+                Log.Operation("OER" & "|" & CStr(3) & "|" & cli_vmname)
+                iErrorType = 3
+                Exit Sub
             End If
-            Dim rootArray As VirtualMachineSnapshotTree() = VmSnapInfo.rootSnapshotList(0).childSnapshotList
-            While Not rootArray Is Nothing
-                If rootArray(0).name = "UraniumBackup" Then
-                    taskMoRef = cb.getConnection()._service.RemoveSnapshot_Task(rootArray(0).snapshot, False)
+
+            sVersion = cb.getServiceUtil().GetDynamicProperty(vmMor, "config.version").ToString
+            Log.Operation("VMF" & "|" & cli_vmname & "|" & sVersion)
+
+            If abortCheck Then Exit Sub
+            Log.Operation("DSU" & "|" & groupName)
+
+            'Checking the tree if there is an old snapshot with the same name that we're going to use.
+            'That happens, for example, if the program has crashed while creating the snapshot.
+            Dim VmSnapInfo As VirtualMachineSnapshotInfo = cb.getServiceUtil().GetDynamicProperty(vmMor, "snapshot")
+            ' Removes a leftover snapshot with the backup's name. It checks the first root snapshot
+            ' and then only the first child at each level.
+            If Not VmSnapInfo Is Nothing Then
+                If VmSnapInfo.rootSnapshotList(0).name = "UraniumBackup" Then
+                    taskMoRef = cb.getConnection()._service.RemoveSnapshot_Task(VmSnapInfo.rootSnapshotList(0).snapshot, False)
                     If (WaitForSnapTask(taskMoRef, "delete") = False) Then
                         Exit Sub
                     End If
                 End If
-                rootArray = rootArray(0).childSnapshotList
-            End While
-        End If
+                Dim rootArray As VirtualMachineSnapshotTree() = VmSnapInfo.rootSnapshotList(0).childSnapshotList
+                While Not rootArray Is Nothing
+                    If rootArray(0).name = "UraniumBackup" Then
+                        taskMoRef = cb.getConnection()._service.RemoveSnapshot_Task(rootArray(0).snapshot, False)
+                        If (WaitForSnapTask(taskMoRef, "delete") = False) Then
+                            Exit Sub
+                        End If
+                    End If
+                    rootArray = rootArray(0).childSnapshotList
+                End While
+            End If
 
-        If abortCheck Then Exit Sub
-        Log.Operation("USD" & "|" & groupName)
+            If abortCheck Then Exit Sub
+            Log.Operation("USD" & "|" & groupName)
 
-        If abortCheck Then Exit Sub
-        Log.Operation("CVD")
+            If abortCheck Then Exit Sub
+            Log.Operation("CVD")
 
-        ' Downloads go into a fresh timestamped folder, which is marked for erasing until the
-        ' backup completes.
-        Directory.CreateDirectory(sBackupPath)
-        eraseBackupDir = True    'If something fails, we're going to erase the backup directory.
+            ' Downloads go into a fresh timestamped folder, which is marked for erasing until the
+            ' backup completes.
+            Directory.CreateDirectory(sBackupPath)
+            eraseBackupDir = True    'If something fails, we're going to erase the backup directory.
 
-        If abortCheck Then Exit Sub
-        Try
-            ' Runs before the snapshot is taken, so the saved configuration is read without the
-            ' temporary snapshot.
-            DownloadVmConfigFiles(vmMor)
-        Catch ex As Exception
-            ' Error 16, if already set, is kept; any other failure here is reported as 6.
-            If iErrorType <> 16 Then iErrorType = 6
-            Log.Operation("OER" & "|" & CStr(iErrorType) & "|" & ex.Message)
-            Exit Sub
-        End Try
-        If abortCheck Then Exit Sub
-        Log.Operation("DCC")
+            If abortCheck Then Exit Sub
+            Try
+                ' Runs before the snapshot is taken, so the saved configuration is read without the
+                ' temporary snapshot.
+                DownloadVmConfigFiles(vmMor)
+            Catch ex As Exception
+                ' Error 16, if already set, is kept; any other failure here is reported as 6.
+                If iErrorType <> 16 Then iErrorType = 6
+                Log.Operation("OER" & "|" & CStr(iErrorType) & "|" & ex.Message)
+                Exit Sub
+            End Try
+            If abortCheck Then Exit Sub
+            Log.Operation("DCC")
 
-        If abortCheck Then Exit Sub
-        Log.Operation("CTS")
+            If abortCheck Then Exit Sub
+            Log.Operation("CTS")
 
-        ' Take snapshot operation
-        taskMoRef = cb.getConnection()._service.CreateSnapshot_Task(vmMor, groupName, description, False, IIf(iQuiesce = 1, True, False))
-        If (WaitForSnapTask(taskMoRef, "create") = False) Then
-            Exit Sub
-        End If
-        If abortCheck Then Exit Sub
-        Log.Operation("TSC")
+            ' Take snapshot operation
+            taskMoRef = cb.getConnection()._service.CreateSnapshot_Task(vmMor, groupName, description, False, IIf(iQuiesce = 1, True, False))
+            If (WaitForSnapTask(taskMoRef, "create") = False) Then
+                Exit Sub
+            End If
+            If abortCheck Then Exit Sub
+            Log.Operation("TSC")
 
-        'Get the snapshot MOR from the task info
-        snapMor = CType(cb.getServiceUtil().GetDynamicProperty(taskMoRef, "info.result"), ManagedObjectReference)
+            'Get the snapshot MOR from the task info
+            snapMor = CType(cb.getServiceUtil().GetDynamicProperty(taskMoRef, "info.result"), ManagedObjectReference)
 
-        If abortCheck Then Exit Sub
-        Try
-            DownloadVmDiskFiles(vmMor)
-        Catch ex As Exception
-            ' Error 16, if already set, is kept; any other disk failure is reported as 7.
-            If iErrorType <> 16 Then iErrorType = 7
-            Log.Operation("OER" & "|" & CStr(iErrorType) & "|" & ex.Message)
-            Exit Sub
-        End Try
+            If abortCheck Then Exit Sub
+            Try
+                DownloadVmDiskFiles(vmMor)
+            Catch ex As Exception
+                ' Error 16, if already set, is kept; any other disk failure is reported as 7.
+                If iErrorType <> 16 Then iErrorType = 7
+                Log.Operation("OER" & "|" & CStr(iErrorType) & "|" & ex.Message)
+                Exit Sub
+            End Try
 
-        If abortCheck Then Exit Sub
-        Log.Operation("DVC")
+            If abortCheck Then Exit Sub
+            Log.Operation("DVC")
 
-        If abortCheck Then Exit Sub
-        Log.Operation("DTS")
+            If abortCheck Then Exit Sub
+            Log.Operation("DTS")
 
-        ' Delete Snapshot operation (child snapshots will also be deleted)
-        taskMoRef = cb.getConnection()._service.RemoveSnapshot_Task(snapMor, False)
-        If (WaitForSnapTask(taskMoRef, "delete") = False) Then
-            Exit Sub
-        End If
-        If abortCheck Then Exit Sub
-        Log.Operation("TSD")
+            ' Delete Snapshot operation (child snapshots will also be deleted)
+            taskMoRef = cb.getConnection()._service.RemoveSnapshot_Task(snapMor, False)
+            If (WaitForSnapTask(taskMoRef, "delete") = False) Then
+                Exit Sub
+            End If
+            If abortCheck Then Exit Sub
+            Log.Operation("TSD")
 
-        If abortCheck Then Exit Sub
-        Log.Operation("DDS" & "|" & cli_url.Host)
+            If abortCheck Then Exit Sub
+            Log.Operation("DDS" & "|" & cli_url.Host)
+        Finally
+            Try
+                ' A failed disconnect does not stop the backup.
+                cb.disConnect()
+            Catch ex As Exception
 
-        Try
-            ' A failed disconnect does not stop the backup.
-            cb.disConnect()
-        Catch ex As Exception
-
+            End Try
         End Try
 
         If abortCheck Then Exit Sub

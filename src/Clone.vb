@@ -57,96 +57,99 @@ Public Class Clone
             Esxtool.iErrorType = Esxtool.ERR_CONNECTION
             Exit Sub
         End Try
-        ' The server's full product name is logged together with the connection.
-        Dim sicVersion As String = Esxtool.cb.getConnection()._sic.about.fullName
-
-        If Esxtool.abortCheck Then
-            Exit Sub
-        End If
-        Log.Operation(Esxtool.ESX_OP_CONNECTED & "|" & Esxtool.cli_url.Host & "|" & sicVersion)
-
-
-        If Esxtool.abortCheck Then
-            Exit Sub
-        End If
-        Log.Operation(Esxtool.ESX_OP_SEARCHINGVM & "|" & Esxtool.cli_vmname)
-
-        Dim vmmor As ManagedObjectReference
-        vmmor = Esxtool.cb.getServiceUtil().GetDecendentMoRef(Nothing, "VirtualMachine", Esxtool.cli_vmname)
-        Dim config_version As String = String.Empty
-        If Esxtool.abortCheck Then
-            Exit Sub
-        End If
-        If vmmor Is Nothing Then
-            Log.Operation(Esxtool.ESX_OP_OER & "|" & Esxtool.ERR_VMNOTFOUND & "|" & Esxtool.cli_vmname)
-            Esxtool.iErrorType = Esxtool.ERR_VMNOTFOUND
-            Exit Sub
-        Else
-            config_version = Esxtool.cb.getServiceUtil().GetDynamicProperty(vmmor, "config.version").ToString()
-            Log.Operation(Esxtool.ESX_OP_VMFOUND & "|" & Esxtool.cli_vmname & "|" & config_version)
-        End If
-
-        ' References are built from the ids passed in, not looked up. They must be valid object
-        ' ids on this server.
-        Dim dc_mor As New ManagedObjectReference()
-        dc_mor.type = "Datacenter"
-        dc_mor.Value = Esxtool.cli_datacenter_value
-
-        Dim host_mor As New ManagedObjectReference()
-        host_mor.type = "HostSystem"
-        host_mor.Value = Esxtool.cli_hostsystem_value
-
-        Dim dataStore As New ManagedObjectReference
-        dataStore.type = "Datastore"
-        dataStore.Value = Esxtool.cli_datastorevalue
-
-        If Esxtool.abortCheck Then
-            Exit Sub
-        End If
-        'retrieve VM's folder
-        Dim vMFolder As ManagedObjectReference
-        vMFolder = Esxtool.cb.getServiceUtil().GetMoRefProp(dc_mor, "vmFolder")
-
-        If Esxtool.abortCheck Then
-            Exit Sub
-        End If
-        Dim resourcePool As ManagedObjectReference
-        Dim computeResource As ManagedObjectReference
-
-        ' The resource pool is the root pool of the host's parent compute resource.
-        computeResource = Esxtool.cb.getServiceUtil().GetMoRefProp(host_mor, "parent")
-        resourcePool = Esxtool.cb.getServiceUtil().GetMoRefProp(computeResource, "resourcePool")
-
-        Dim cloneSpec As New VirtualMachineCloneSpec
-        Dim relocateSpec As New VirtualMachineRelocateSpec()
-        relocateSpec.datastore = dataStore
-        relocateSpec.host = host_mor
-        relocateSpec.pool = resourcePool
-        cloneSpec.location = relocateSpec
-        ' The clone is created powered off, as a normal VM, not a template.
-        cloneSpec.powerOn = False
-        cloneSpec.template = False
-
-        Dim cloneTask As ManagedObjectReference
-
-        If Esxtool.abortCheck Then
-            Exit Sub
-        End If
-        ' The clone goes into the datacenter's root VM folder.
-        cloneTask = Esxtool.cb.getConnection().Service.CloneVM_Task(vmmor, vMFolder, Esxtool.cli_target, cloneSpec)
-
-        If Not WaitForCloneTask(cloneTask) Then
-            Exit Sub
-        End If
-        If Esxtool.abortCheck Then
-            Exit Sub
-        End If
-        Log.Operation(Esxtool.ESX_OP_DISCONNECTING & "|" & Esxtool.cli_url.Host)
-        ' Disconnect errors are ignored, because the clone has already finished.
         Try
-            Esxtool.cb.disConnect()
-        Catch ex As Exception
+            ' The server's full product name is logged together with the connection.
+            Dim sicVersion As String = Esxtool.cb.getConnection()._sic.about.fullName
 
+            If Esxtool.abortCheck Then
+                Exit Sub
+            End If
+            Log.Operation(Esxtool.ESX_OP_CONNECTED & "|" & Esxtool.cli_url.Host & "|" & sicVersion)
+
+
+            If Esxtool.abortCheck Then
+                Exit Sub
+            End If
+            Log.Operation(Esxtool.ESX_OP_SEARCHINGVM & "|" & Esxtool.cli_vmname)
+
+            Dim vmmor As ManagedObjectReference
+            vmmor = Esxtool.cb.getServiceUtil().GetDecendentMoRef(Nothing, "VirtualMachine", Esxtool.cli_vmname)
+            Dim config_version As String = String.Empty
+            If Esxtool.abortCheck Then
+                Exit Sub
+            End If
+            If vmmor Is Nothing Then
+                Log.Operation(Esxtool.ESX_OP_OER & "|" & Esxtool.ERR_VMNOTFOUND & "|" & Esxtool.cli_vmname)
+                Esxtool.iErrorType = Esxtool.ERR_VMNOTFOUND
+                Exit Sub
+            Else
+                config_version = Esxtool.cb.getServiceUtil().GetDynamicProperty(vmmor, "config.version").ToString()
+                Log.Operation(Esxtool.ESX_OP_VMFOUND & "|" & Esxtool.cli_vmname & "|" & config_version)
+            End If
+
+            ' References are built from the ids passed in, not looked up. They must be valid object
+            ' ids on this server.
+            Dim dc_mor As New ManagedObjectReference()
+            dc_mor.type = "Datacenter"
+            dc_mor.Value = Esxtool.cli_datacenter_value
+
+            Dim host_mor As New ManagedObjectReference()
+            host_mor.type = "HostSystem"
+            host_mor.Value = Esxtool.cli_hostsystem_value
+
+            Dim dataStore As New ManagedObjectReference
+            dataStore.type = "Datastore"
+            dataStore.Value = Esxtool.cli_datastorevalue
+
+            If Esxtool.abortCheck Then
+                Exit Sub
+            End If
+            'retrieve VM's folder
+            Dim vMFolder As ManagedObjectReference
+            vMFolder = Esxtool.cb.getServiceUtil().GetMoRefProp(dc_mor, "vmFolder")
+
+            If Esxtool.abortCheck Then
+                Exit Sub
+            End If
+            Dim resourcePool As ManagedObjectReference
+            Dim computeResource As ManagedObjectReference
+
+            ' The resource pool is the root pool of the host's parent compute resource.
+            computeResource = Esxtool.cb.getServiceUtil().GetMoRefProp(host_mor, "parent")
+            resourcePool = Esxtool.cb.getServiceUtil().GetMoRefProp(computeResource, "resourcePool")
+
+            Dim cloneSpec As New VirtualMachineCloneSpec
+            Dim relocateSpec As New VirtualMachineRelocateSpec()
+            relocateSpec.datastore = dataStore
+            relocateSpec.host = host_mor
+            relocateSpec.pool = resourcePool
+            cloneSpec.location = relocateSpec
+            ' The clone is created powered off, as a normal VM, not a template.
+            cloneSpec.powerOn = False
+            cloneSpec.template = False
+
+            Dim cloneTask As ManagedObjectReference
+
+            If Esxtool.abortCheck Then
+                Exit Sub
+            End If
+            ' The clone goes into the datacenter's root VM folder.
+            cloneTask = Esxtool.cb.getConnection().Service.CloneVM_Task(vmmor, vMFolder, Esxtool.cli_target, cloneSpec)
+
+            If Not WaitForCloneTask(cloneTask) Then
+                Exit Sub
+            End If
+            If Esxtool.abortCheck Then
+                Exit Sub
+            End If
+            Log.Operation(Esxtool.ESX_OP_DISCONNECTING & "|" & Esxtool.cli_url.Host)
+        Finally
+            ' Disconnect errors are ignored. This runs on every exit after connecting.
+            Try
+                Esxtool.cb.disConnect()
+            Catch ex As Exception
+
+            End Try
         End Try
 
 

@@ -57,7 +57,8 @@ Public Class Log
     End Sub
 
     Public Shared Sub FilesBackup(ByVal localpath As String)
-        If iTotalBytesDownload = 0 Then Console.WriteLine("%|" & localpath & "|" & 100 & "|" & 0 & "|" & 0) : Exit Sub
+        ' A server that sends no length gives a total of -1, reported like a zero total.
+        If iTotalBytesDownload <= 0 Then Console.WriteLine("%|" & localpath & "|" & 100 & "|" & 0 & "|" & 0) : Exit Sub
         Dim percent As Integer = CInt((iBytesDownloaded / iTotalBytesDownload) * 100)
         Console.WriteLine("%|" & localpath & "|" & percent & "|" & iBytesDownloaded & "|" & iTotalBytesDownload)
     End Sub

@@ -200,34 +200,37 @@ checkLocalDir:
             Esxtool.iErrorType = 5
             Exit Sub
         End Try
-        Dim about As String = cb.getConnection()._sic.about.fullName
-        If abortCheck Then Exit Sub
-        Log.Operation("CEF|" & cli_url.Host & "|" & about)
-        If abortCheck Then Exit Sub
-        hpCurrentDs = New VimApi.ManagedObjectReference
-        hpCurrentDs.type = "Datacenter"
-        hpCurrentDs.Value = cli_datacenter_value
-        If abortCheck Then Exit Sub
-        targetVM = New VimApi.ManagedObjectReference
-        targetVM.type = "HostSystem"
-        targetVM.Value = cli_hostsystem_value
-        ' A host's parent is its compute resource, which supplies the resource pool.
-        computeResource = cb.getServiceUtil().GetMoRefProp(targetVM, "parent")
-        resourcepoolContent = cb.getServiceUtil().GetMoRefProp(computeResource, "resourcePool")
-        'Define the folder to register the VM
-        folderContent = cb.getServiceUtil().GetMoRefProp(hpCurrentDs, "vmFolder")
-        If abortCheck Then Exit Sub
-        Log.Operation("RMS|" & cli_vmname)
-        'Perform VM registration task
-        newVM = cb.getConnection()._service.RegisterVM_Task(folderContent, "[" & cli_datastore & "] " & cli_vmname & "/" & Path.GetFileName(srcFileName), cli_vmname, False, resourcepoolContent, targetVM)
-        cb.getServiceUtil().WaitForTask(newVM)
-        If abortCheck Then Exit Sub
-        Log.Operation("RMC|" & cli_vmname)
-        If abortCheck Then Exit Sub
-        Log.Operation("DDS|" & cli_url.Host)
         Try
-            cb.disConnect()
-        Catch ex As Exception
+            Dim about As String = cb.getConnection()._sic.about.fullName
+            If abortCheck Then Exit Sub
+            Log.Operation("CEF|" & cli_url.Host & "|" & about)
+            If abortCheck Then Exit Sub
+            hpCurrentDs = New VimApi.ManagedObjectReference
+            hpCurrentDs.type = "Datacenter"
+            hpCurrentDs.Value = cli_datacenter_value
+            If abortCheck Then Exit Sub
+            targetVM = New VimApi.ManagedObjectReference
+            targetVM.type = "HostSystem"
+            targetVM.Value = cli_hostsystem_value
+            ' A host's parent is its compute resource, which supplies the resource pool.
+            computeResource = cb.getServiceUtil().GetMoRefProp(targetVM, "parent")
+            resourcepoolContent = cb.getServiceUtil().GetMoRefProp(computeResource, "resourcePool")
+            'Define the folder to register the VM
+            folderContent = cb.getServiceUtil().GetMoRefProp(hpCurrentDs, "vmFolder")
+            If abortCheck Then Exit Sub
+            Log.Operation("RMS|" & cli_vmname)
+            'Perform VM registration task
+            newVM = cb.getConnection()._service.RegisterVM_Task(folderContent, "[" & cli_datastore & "] " & cli_vmname & "/" & Path.GetFileName(srcFileName), cli_vmname, False, resourcepoolContent, targetVM)
+            cb.getServiceUtil().WaitForTask(newVM)
+            If abortCheck Then Exit Sub
+            Log.Operation("RMC|" & cli_vmname)
+            If abortCheck Then Exit Sub
+            Log.Operation("DDS|" & cli_url.Host)
+        Finally
+            Try
+                cb.disConnect()
+            Catch ex As Exception
+            End Try
         End Try
     End Sub
 End Class

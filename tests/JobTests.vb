@@ -87,6 +87,19 @@ Public Class BackupTests
     End Sub
 
     <Fact>
+    Public Sub DiskOverTwentyMegabytesServedWithoutALengthIsBackedUp()
+        Dim flat As New FileStream(Path.Combine(Host.Work, "datastore2", "mail01", "mail01-flat.vmdk"), FileMode.Open)
+        Dim size = flat.Length
+        flat.SetLength(22 * 1024 * 1024)
+        flat.Close()
+        Dim log = Host.Backup("mail01")
+        flat = New FileStream(flat.Name, FileMode.Open)
+        flat.SetLength(size)
+        flat.Close()
+        Assert.StartsWith("OKK|mail01>", Host.Final(log))
+    End Sub
+
+    <Fact>
     Public Sub UnknownVmIsNotFound()
         Dim log = Host.Backup("nosuchvm")
         Assert.Contains("|OER|3|nosuchvm", log)
@@ -125,6 +138,18 @@ Public Class RestoreTests
             Assert.Equal(File.ReadAllText(Path.Combine(made.Value, f.Value)), File.ReadAllText(Path.Combine(Host.Work, "datastore2", "db01-restored", f.Value)))
         Next
         Assert.Contains("db01-restored{_T}0", Host.Listed("listbackup"))
+    End Sub
+
+    <Fact>
+    Public Sub ReadOnlyBackupFilesAreRestored()
+        ' As root, only an immutable file refuses to be opened for writing.
+        Dim chattr = Sub(flag As String) Process.Start("chattr", flag & " " & String.Join(" ", Directory.GetFiles(made.Value).Select(Function(f) """" & f & """"))).WaitForExit()
+        chattr("+i")
+        Try
+            Assert.Equal("OKK", Host.Final(Restore("db01-readonly", made.Value)))
+        Finally
+            chattr("-i")
+        End Try
     End Sub
 
     <Fact>
