@@ -75,7 +75,7 @@ Public Class Backup
         Next
 
         ' The count is the layout's config files plus the .vmx itself.
-        Log.Operation("DCF" & "|" & CStr(arrayConfigfile.Length + 1) & "|" & sMORInfo.Trim(";"))
+        Log.Operation(ESX_OP_DLCONFFILES & "|" & CStr(arrayConfigfile.Length + 1) & "|" & sMORInfo.Trim(";"))
 
         sDir = config_CfgObject.files.vmpathname.ToString ' This is the path of config file. Something like [storagename] vmname/vmname.vmx
 
@@ -194,7 +194,7 @@ Public Class Backup
                 iCountDiskFiles = iCountDiskFiles + 1
             End If
         Next
-        Log.Operation("DVM" & "|" & CStr(iCountDiskFiles) & "|" & temp.Trim(";"))
+        Log.Operation(ESX_OP_DLVMFILES & "|" & CStr(iCountDiskFiles) & "|" & temp.Trim(";"))
 
         Try
             For i As Integer = 0 To disksArrayList.Count - 1
@@ -284,8 +284,8 @@ Public Class Backup
             ' the backup.
             If currentSnapState = "error" Then
                 Dim facts As LocalizedMethodFault = cb.getServiceUtil().GetDynamicProperty(_snapTaskMor, "info.error")
-                Log.Operation("OER|" & CStr(17) & "|" & facts.localizedMessage)
-                iErrorType = 17
+                Log.Operation(ESX_OP_OER & "|" & ERR_SNAPSHOT & "|" & facts.localizedMessage)
+                iErrorType = ERR_SNAPSHOT
                 Return False
             End If
 
@@ -311,7 +311,7 @@ Public Class Backup
 
         ' This timestamp format is what DeleteOldBackups matches and sorts on.
         sBackupPath = cli_localpath & "\" & cli_vmname & "\" & Date.Now.ToString("yyyyMMdd-HHmmss")
-        Log.Operation("NEP|" & cli_vmname & "|" & sBackupPath)
+        Log.Operation(ESX_OP_VMNAMEPATH & "|" & cli_vmname & "|" & sBackupPath)
 
         dsXML.DataSetName = "UraniumBackup"
 
@@ -329,38 +329,38 @@ Public Class Backup
         description = "Temporary Snaphost for Backup"
 
         If abortCheck Then Exit Sub
-        Log.Operation("CIC" & "|" & cli_url.Host)
+        Log.Operation(ESX_OP_CONNECTING & "|" & cli_url.Host)
 
         Try
             cb.connect()
         Catch ex As Exception
-            Log.Operation("OER" & "|" & CStr(5))
-            iErrorType = 5
+            Log.Operation(ESX_OP_OER & "|" & ERR_CONNECTION)
+            iErrorType = ERR_CONNECTION
             Exit Sub
         End Try
 
         Try
             serviceContent = Esxtool.cb.getConnection()._sic.about.fullName
             If abortCheck Then Exit Sub
-            Log.Operation("CEF" & "|" & cli_url.Host & "|" & serviceContent)
+            Log.Operation(ESX_OP_CONNECTED & "|" & cli_url.Host & "|" & serviceContent)
 
             If abortCheck Then Exit Sub
-            Log.Operation("SVM" & "|" & cli_vmname)
+            Log.Operation(ESX_OP_SEARCHINGVM & "|" & cli_vmname)
             ' Returns Nothing when no VM has this name, which is reported as error 3.
             Dim vmMor As ManagedObjectReference = cb.getServiceUtil().GetDecendentMoRef(Nothing, "VirtualMachine", cli_vmname)
             sVersion = ""
             If abortCheck Then Exit Sub
             If vmMor Is Nothing Then
-                Log.Operation("OER" & "|" & CStr(3) & "|" & cli_vmname)
-                iErrorType = 3
+                Log.Operation(ESX_OP_OER & "|" & ERR_VMNOTFOUND & "|" & cli_vmname)
+                iErrorType = ERR_VMNOTFOUND
                 Exit Sub
             End If
 
             sVersion = cb.getServiceUtil().GetDynamicProperty(vmMor, "config.version").ToString
-            Log.Operation("VMF" & "|" & cli_vmname & "|" & sVersion)
+            Log.Operation(ESX_OP_VMFOUND & "|" & cli_vmname & "|" & sVersion)
 
             If abortCheck Then Exit Sub
-            Log.Operation("DSU" & "|" & groupName)
+            Log.Operation(ESX_OP_DELETINGURSNAP & "|" & groupName)
 
             'Checking the tree if there is an old snapshot with the same name that we're going to use.
             'That happens, for example, if the program has crashed while creating the snapshot.
@@ -387,10 +387,10 @@ Public Class Backup
             End If
 
             If abortCheck Then Exit Sub
-            Log.Operation("USD" & "|" & groupName)
+            Log.Operation(ESX_OP_URSNAPDELETED & "|" & groupName)
 
             If abortCheck Then Exit Sub
-            Log.Operation("CVD")
+            Log.Operation(ESX_OP_CREATINGVMDIR)
 
             ' Downloads go into a fresh timestamped folder, which is marked for erasing until the
             ' backup completes.
@@ -404,15 +404,15 @@ Public Class Backup
                 DownloadVmConfigFiles(vmMor)
             Catch ex As Exception
                 ' Error 16, if already set, is kept; any other failure here is reported as 6.
-                If iErrorType <> 16 Then iErrorType = 6
-                Log.Operation("OER" & "|" & CStr(iErrorType) & "|" & ex.Message)
+                If iErrorType <> ERR_NOTVALIDCHARACTERS Then iErrorType = ERR_DOWNLOADCONFIG
+                Log.Operation(ESX_OP_OER & "|" & CStr(iErrorType) & "|" & ex.Message)
                 Exit Sub
             End Try
             If abortCheck Then Exit Sub
-            Log.Operation("DCC")
+            Log.Operation(ESX_OP_DLCONFFILESDONE)
 
             If abortCheck Then Exit Sub
-            Log.Operation("CTS")
+            Log.Operation(ESX_OP_CREATINGTEMPSNAP)
 
             ' Take snapshot operation
             taskMoRef = cb.getConnection()._service.CreateSnapshot_Task(vmMor, groupName, description, False, IIf(iQuiesce = 1, True, False))
@@ -420,7 +420,7 @@ Public Class Backup
                 Exit Sub
             End If
             If abortCheck Then Exit Sub
-            Log.Operation("TSC")
+            Log.Operation(ESX_OP_TEMPSNAPCREATED)
 
             'Get the snapshot MOR from the task info
             snapMor = CType(cb.getServiceUtil().GetDynamicProperty(taskMoRef, "info.result"), ManagedObjectReference)
@@ -430,16 +430,16 @@ Public Class Backup
                 DownloadVmDiskFiles(vmMor)
             Catch ex As Exception
                 ' Error 16, if already set, is kept; any other disk failure is reported as 7.
-                If iErrorType <> 16 Then iErrorType = 7
-                Log.Operation("OER" & "|" & CStr(iErrorType) & "|" & ex.Message)
+                If iErrorType <> ERR_NOTVALIDCHARACTERS Then iErrorType = ERR_DOWNLOADDISK
+                Log.Operation(ESX_OP_OER & "|" & CStr(iErrorType) & "|" & ex.Message)
                 Exit Sub
             End Try
 
             If abortCheck Then Exit Sub
-            Log.Operation("DVC")
+            Log.Operation(ESX_OP_DLVMFILESDONE)
 
             If abortCheck Then Exit Sub
-            Log.Operation("DTS")
+            Log.Operation(ESX_OP_DELTEMPSNAP)
 
             ' Delete Snapshot operation (child snapshots will also be deleted)
             taskMoRef = cb.getConnection()._service.RemoveSnapshot_Task(snapMor, False)
@@ -447,10 +447,10 @@ Public Class Backup
                 Exit Sub
             End If
             If abortCheck Then Exit Sub
-            Log.Operation("TSD")
+            Log.Operation(ESX_OP_TEMPSNAPDELETED)
 
             If abortCheck Then Exit Sub
-            Log.Operation("DDS" & "|" & cli_url.Host)
+            Log.Operation(ESX_OP_DISCONNECTING & "|" & cli_url.Host)
         Finally
             Try
                 ' A failed disconnect does not stop the backup.
@@ -473,7 +473,7 @@ Public Class Backup
         End Try
 
         If abortCheck Then Exit Sub
-        Log.Operation("DOB" & "|" & keep.ToString)
+        Log.Operation(ESX_OP_DELOLDBACK & "|" & keep.ToString)
 
         If abortCheck Then Exit Sub
 

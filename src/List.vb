@@ -64,8 +64,8 @@ Public Class List
             ' iErrorType for the caller.
             Esxtool.cb.connect()
         Catch ex As Exception
-            Log.Operation("OER|" & 5)
-            Esxtool.iErrorType = 5
+            Log.Operation(Esxtool.ESX_OP_OER & "|" & Esxtool.ERR_CONNECTION)
+            Esxtool.iErrorType = Esxtool.ERR_CONNECTION
             Exit Sub
         End Try
         Log.Operation("Connesso al server vSphere " & Esxtool.cli_url.Host & "!")
@@ -123,8 +123,8 @@ Public Class List
         Try
             Esxtool.cb.connect()
         Catch ex As Exception
-            Log.Operation("OER|" & 5)
-            Esxtool.iErrorType = 5
+            Log.Operation(Esxtool.ESX_OP_OER & "|" & Esxtool.ERR_CONNECTION)
+            Esxtool.iErrorType = Esxtool.ERR_CONNECTION
             Exit Sub
         End Try
         Log.Operation("Connesso al server vSphere " & Esxtool.cli_url.Host & "!")

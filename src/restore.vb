@@ -97,21 +97,21 @@ Public Class Restore
         Try
             CheckName(strFolder, cli_datastore, cli_datacenter, cli_vmname)
         Catch ex As Exception
-            Esxtool.iErrorType = 16
-            Log.Operation("OER|" & Esxtool.iErrorType & "|" & ex.Message)
+            Esxtool.iErrorType = ERR_NOTVALIDCHARACTERS
+            Log.Operation(ESX_OP_OER & "|" & Esxtool.iErrorType & "|" & ex.Message)
             Exit Sub
         End Try
         ' Inizio Operazioni restore
-        Log.Operation("VEM|" & cli_vmname)
+        Log.Operation(ESX_OP_VERVMEXISTS & "|" & cli_vmname)
         ' Controllo Esistenza cartella della VM su Datastore
         Try
             ' A successful HEAD means the VM folder already exists, so restore stops. Any
             ' exception, not only not-found, continues as "absent".
             SDK.PreAuthHttp(strFolder & "/" & cli_vmname & "?dcPath=" & cli_datacenter & "&dsName=" & cli_datastore)
-            Log.Operation("OER|" & 9 & "|" & cli_vmname)
-            Esxtool.iErrorType = 9
+            Log.Operation(ESX_OP_OER & "|" & ERR_VMEXISTS & "|" & cli_vmname)
+            Esxtool.iErrorType = ERR_VMEXISTS
         Catch ex As Exception
-            Log.Operation("VEC")
+            Log.Operation(ESX_OP_VERVMOK)
             GoTo checkLocalDir
         End Try
         ' Reached only when the folder already exists.
@@ -119,16 +119,16 @@ Public Class Restore
 checkLocalDir:
         ' Controllo Esistenza Path Locale
         If Not Directory.Exists(cli_localpath) Then
-            Log.Operation("OER|" & 4 & "|" & cli_localpath)
-            Esxtool.iErrorType = 4
+            Log.Operation(ESX_OP_OER & "|" & ERR_PATHNOTFOUND & "|" & cli_localpath)
+            Esxtool.iErrorType = ERR_PATHNOTFOUND
             Exit Sub
         End If
         ' Controllo se è presente UraniumBackup.xml nel path locale
         listFile = Directory.GetFiles(cli_localpath, "UraniumBackup*.xml")
         ' Exactly one backup descriptor is required; zero or several both fail.
         If listFile.Length <> 1 Then
-            Log.Operation("OER|" & 8)
-            Esxtool.iErrorType = 8
+            Log.Operation(ESX_OP_OER & "|" & ERR_XMLNOTFOUND)
+            Esxtool.iErrorType = ERR_XMLNOTFOUND
             Exit Sub
         End If
         dsXML.ReadXml(listFile(0))
@@ -136,8 +136,8 @@ checkLocalDir:
         ' always passes. A host character not in the list makes any listed backup character fail.
         If Array.IndexOf(sVMHVersion, dsXML.Tables(0).Rows(0)(1).ToString.Substring(5, 1)) > Array.IndexOf(sESXVersion, GetContentAbout("version").Substring(0, 1)) Then
             ' Assumes sVMHVersion and sESXVersion are index-aligned.
-            Log.Operation("OER|" & 14 & "|" & sESXVersion(Array.IndexOf(sVMHVersion, dsXML.Tables(0).Rows(0)(1).ToString.Substring(5, 1))))
-            Esxtool.iErrorType = 14
+            Log.Operation(ESX_OP_OER & "|" & ERR_VMNOTCOMPATIBLE & "|" & sESXVersion(Array.IndexOf(sVMHVersion, dsXML.Tables(0).Rows(0)(1).ToString.Substring(5, 1))))
+            Esxtool.iErrorType = ERR_VMNOTCOMPATIBLE
             Exit Sub
         End If
         ' Must run before FileManager, which picks its moid from str_serverType.
@@ -148,27 +148,27 @@ checkLocalDir:
             str_serverType = "vCenter"
         End If
         If abortCheck Then Exit Sub
-        Log.Operation("CDS")
+        Log.Operation(ESX_OP_MAKINGSERVERDIR)
         Try
             ' Takes cli_datacenter_value, not the cli_datacenter name used in the folder URLs.
             FileManager(cli_vmname, cli_datastore, cli_datacenter_value, "makeDirectory")
         Catch ex As Exception
-            Log.Operation("OER|" & 10 & "|" & ex.Message)
-            Esxtool.iErrorType = 10
+            Log.Operation(ESX_OP_OER & "|" & ERR_MAKINGDIR & "|" & ex.Message)
+            Esxtool.iErrorType = ERR_MAKINGDIR
             Exit Sub
         End Try
         If abortCheck Then Exit Sub
-        Log.Operation("CDC")
+        Log.Operation(ESX_OP_SERVERDIRCREATED)
         ' Inizio Copia file su DS
         If abortCheck Then Exit Sub
-        Log.Operation("RMI|" & dsXML.Tables(1).TableName & "|" & cli_vmname)
+        Log.Operation(ESX_OP_RESTORINGVM & "|" & dsXML.Tables(1).TableName & "|" & cli_vmname)
         Try
             ' Confirms the new folder exists; eraseRestoreDir is set only after that.
             SDK.PreAuthHttp(strFolder & "/" & cli_vmname & "?dcPath=" & cli_datacenter & "&dsName=" & cli_datastore)
             eraseRestoreDir = True
         Catch ex As Exception
-            Log.Operation("OER|" & 11 & "|" & ex.Message)
-            Esxtool.iErrorType = 11
+            Log.Operation(ESX_OP_OER & "|" & ERR_AUTHENTICATION & "|" & ex.Message)
+            Esxtool.iErrorType = ERR_AUTHENTICATION
             Exit Sub
         End Try
         For Each fileRow In dsXML.Tables(1).Rows
@@ -183,27 +183,27 @@ checkLocalDir:
             Try
                 SDK.UploadFile(lPath, tarFileName)
             Catch ex As Exception
-                Log.Operation("OER|" & 12 & "|" & ex.Message)
-                Esxtool.iErrorType = 12
+                Log.Operation(ESX_OP_OER & "|" & ERR_RESTORINGVM & "|" & ex.Message)
+                Esxtool.iErrorType = ERR_RESTORINGVM
                 Exit Sub
             End Try
         Next
         ' Registra VM
         If abortCheck Then Exit Sub
-        Log.Operation("RMC")
+        Log.Operation(ESX_OP_VMRESTOREDOK)
         If abortCheck Then Exit Sub
-        Log.Operation("CIC|" & cli_url.Host)
+        Log.Operation(ESX_OP_CONNECTING & "|" & cli_url.Host)
         Try
             cb.connect()
         Catch ex As Exception
-            Log.Operation("OER|" & 5)
-            Esxtool.iErrorType = 5
+            Log.Operation(ESX_OP_OER & "|" & ERR_CONNECTION)
+            Esxtool.iErrorType = ERR_CONNECTION
             Exit Sub
         End Try
         Try
             Dim about As String = cb.getConnection()._sic.about.fullName
             If abortCheck Then Exit Sub
-            Log.Operation("CEF|" & cli_url.Host & "|" & about)
+            Log.Operation(ESX_OP_CONNECTED & "|" & cli_url.Host & "|" & about)
             If abortCheck Then Exit Sub
             hpCurrentDs = New VimApi.ManagedObjectReference
             hpCurrentDs.type = "Datacenter"
@@ -218,14 +218,14 @@ checkLocalDir:
             'Define the folder to register the VM
             folderContent = cb.getServiceUtil().GetMoRefProp(hpCurrentDs, "vmFolder")
             If abortCheck Then Exit Sub
-            Log.Operation("RMS|" & cli_vmname)
+            Log.Operation(ESX_OP_REGVM & "|" & cli_vmname)
             'Perform VM registration task
             newVM = cb.getConnection()._service.RegisterVM_Task(folderContent, "[" & cli_datastore & "] " & cli_vmname & "/" & Path.GetFileName(srcFileName), cli_vmname, False, resourcepoolContent, targetVM)
             cb.getServiceUtil().WaitForTask(newVM)
             If abortCheck Then Exit Sub
-            Log.Operation("RMC|" & cli_vmname)
+            Log.Operation(ESX_OP_REGVMDONE & "|" & cli_vmname)
             If abortCheck Then Exit Sub
-            Log.Operation("DDS|" & cli_url.Host)
+            Log.Operation(ESX_OP_DISCONNECTING & "|" & cli_url.Host)
         Finally
             Try
                 cb.disConnect()

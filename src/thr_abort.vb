@@ -11,7 +11,7 @@ Public Class Thr_abort
     Public Shared Sub AbortCheck()
         While True
             If File.Exists(System.Windows.Forms.Application.StartupPath & "\abort") Then
-                Log.Operation("ABO|Interruzione dall'utente")
+                Log.Operation(Esxtool.ESX_OP_ABORT & "|Interruzione dall'utente")
                 Esxtool.iErrorType = -1
                 Esxtool.abortCheck = True
                 Exit While
