@@ -1,8 +1,5 @@
 Imports System.IO
-Imports System.Runtime.Remoting.Messaging
 Imports System.Threading.Thread
-Imports System.Net
-Imports System.Security.Cryptography.X509Certificates
 Imports VimApi
 
 Public Class Backup
@@ -141,10 +138,6 @@ Public Class Backup
 
         Dim strHost As String = New System.Uri(Esxtool.cb.get_option("url")).Host
 
-        Dim wcnt As New WebClient
-
-        wcnt.Credentials = New NetworkCredential(Esxtool.cli_username, Esxtool.cli_password)
-
         Dim oVmFilesObject As Object = cb.getServiceUtil().GetDynamicProperty(vmMor, "layout")
 
         If abortCheck Then Exit Sub
@@ -177,7 +170,7 @@ Public Class Backup
         ' Keeps the session alive during long downloads. As a background thread it does not hold
         ' the process open if this method exits early.
         threadKeepAlive = New Threading.Thread(AddressOf Thr_keepalive.KeepAlive)
-        threadKeepAlive.IsBackground = "true"
+        threadKeepAlive.IsBackground = True
         threadKeepAlive.Start()
 
         Dim iCountDiskFiles As Integer = 0
@@ -415,7 +408,7 @@ Public Class Backup
             Log.Operation(ESX_OP_CREATINGTEMPSNAP)
 
             ' Take snapshot operation
-            taskMoRef = cb.getConnection()._service.CreateSnapshot_Task(vmMor, groupName, description, False, IIf(iQuiesce = 1, True, False))
+            taskMoRef = cb.getConnection()._service.CreateSnapshot_Task(vmMor, groupName, description, False, iQuiesce = 1)
             If (WaitForSnapTask(taskMoRef, "create") = False) Then
                 Exit Sub
             End If

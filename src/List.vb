@@ -84,7 +84,7 @@ Public Class List
             Next
             ' ToArray gives a separate array, so clearing the reused list afterwards leaves the
             ' stored entry intact.
-            fullnamestate.Add(vmnamestate.ToArray.Clone)
+            fullnamestate.Add(vmnamestate.ToArray)
             vmnamestate.Clear()
         Next
 
@@ -100,7 +100,7 @@ Public Class List
             Dim templist As String = String.Empty
             ' Items are joined with pipes and the trailing pipe is trimmed. Machines a (on) and b
             ' (off) give "a|2|b|0".
-            For j As Object = 0 To fullnamestate(i).Length - 1
+            For j As Integer = 0 To fullnamestate(i).Length - 1
                 templist += fullnamestate(i)(j) & "|"
             Next
             ' The first argument is the datacenter name and id. The second is the host's second
@@ -108,7 +108,7 @@ Public Class List
             File_IO.WriteIniData( _
                 Common.FormatString2TXT(Esxtool.cb.getServiceUtil.GetDynamicProperty(hostmor, "name").ToString & _
                 "|" & Common.FormatString2TXT(hostmor.Value)), Common.FormatString2TXT(hostsystems(i)(1)) & "|" & _
-                Common.FormatString2TXT(CType(hostsystems(i)(0), Object).value) & "|" & Common.FormatString2TXT(hostsystemConnectionState(CType(hostsystems(i)(0), ManagedObjectReference))), Common.FormatString2TXT(templist.Trim("|"c)))
+                Common.FormatString2TXT(hostsystems(i)(0).value) & "|" & Common.FormatString2TXT(hostsystemConnectionState(CType(hostsystems(i)(0), ManagedObjectReference))), Common.FormatString2TXT(templist.Trim("|"c)))
         Next
 
     End Sub
@@ -139,7 +139,7 @@ Public Class List
             For Each vm In fullvmarray
                 vmnamestate.Add(Esxtool.cb.getServiceUtil.GetDynamicProperty(vm, "info.name") & "|" & vm.Value)
             Next
-            fullnamestate.Add(vmnamestate.ToArray.Clone)
+            fullnamestate.Add(vmnamestate.ToArray)
             vmnamestate.Clear()
         Next
 
@@ -150,14 +150,14 @@ Public Class List
             hostmor = Esxtool.cb.getServiceUtil.GetMoRefProp(hostmor, "parent") 'partendo da ComputerResource
             hostmor = Esxtool.cb.getServiceUtil.GetMoRefProp(hostmor, "parent") 'partendo da Datacenter
             Dim templist As String = String.Empty
-            For j As Object = 0 To fullnamestate(i).Length - 1
+            For j As Integer = 0 To fullnamestate(i).Length - 1
                 templist += fullnamestate(i)(j) & "|"
             Next
             ' Same layout as the backup entry, with the datastore list as the value.
             File_IO.WriteIniData( _
                 Common.FormatString2TXT(Esxtool.cb.getServiceUtil.GetDynamicProperty(hostmor, "name").ToString & _
                 "|" & Common.FormatString2TXT(hostmor.Value)), Common.FormatString2TXT(hostsystems(i)(1)) & "|" & _
-                Common.FormatString2TXT(CType(hostsystems(i)(0), Object).value) & "|" & Common.FormatString2TXT(hostsystemConnectionState(CType(hostsystems(i)(0), ManagedObjectReference))), Common.FormatString2TXT(templist.Trim("|"c)))
+                Common.FormatString2TXT(hostsystems(i)(0).value) & "|" & Common.FormatString2TXT(hostsystemConnectionState(CType(hostsystems(i)(0), ManagedObjectReference))), Common.FormatString2TXT(templist.Trim("|"c)))
         Next
 
     End Sub

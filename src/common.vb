@@ -31,8 +31,6 @@ Public Class Common
         Dim response As HttpWebResponse = WebReq.GetResponse()
         Dim iSize As Long = response.ContentLength
         response.Close()
-        response = Nothing
-        WebReq = Nothing
         Return iSize
     End Function
 

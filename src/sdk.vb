@@ -44,7 +44,6 @@ Public Class SDK
                         response.Close()
                     Catch ex As Exception
                     End Try
-                    timer.Dispose()
                     Exit Sub
                 End If
                 iBytesDownloaded += readBytes
@@ -56,7 +55,6 @@ Public Class SDK
                     fileWrite.Close()
                     datastream.Close()
                     response.Close()
-                    timer.Dispose()
                     Throw ex
                 End Try
                 ' Cleared after logging so progress is written once per flag set.
@@ -72,7 +70,6 @@ Public Class SDK
             fileWrite.Close()
             datastream.Close()
             response.Close()
-            timer.Dispose()
         End Using
         Threading.Thread.Sleep(500)
     End Sub
@@ -107,7 +104,6 @@ Public Class SDK
                         datastream.Close()
                     Catch ex As Exception
                     End Try
-                    timer.Dispose()
                     Exit Sub
                 End If
                 iBytesUploaded += readBytes
@@ -132,7 +128,6 @@ Public Class SDK
             ' The PUT completes only once the response is read. An error status throws, which is
             ' reported as error 12.
             request.GetResponse.Close()
-            timer.Dispose()
         End Using
         Threading.Thread.Sleep(500)
     End Sub

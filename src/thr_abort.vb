@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Windows
-Imports System.Net.Sockets
 Imports System.Threading
 
 Public Class Thr_abort
