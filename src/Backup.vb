@@ -174,11 +174,11 @@ Public Class Backup
         threadKeepAlive.Start()
 
         Dim iCountDiskFiles As Integer = 0
-        Dim temp As String = String.Empty
-        Dim parentFileNameHint As String 'Path for the parent hint
+        Dim diskFileList As String = String.Empty
+        Dim extentFileName As String 'The descriptor's extent file
 
         For Each fileItem In disksArrayList
-            temp = temp & fileItem.ToString & ";"
+            diskFileList = diskFileList & fileItem.ToString & ";"
             ' Just to update the percentage in monitor.
             If fileItem.ToString.EndsWith("vmdk") Then
                 ' A .vmdk counts twice because its extent file is downloaded as well.
@@ -187,7 +187,7 @@ Public Class Backup
                 iCountDiskFiles = iCountDiskFiles + 1
             End If
         Next
-        Log.Operation(ESX_OP_DLVMFILES & "|" & CStr(iCountDiskFiles) & "|" & temp.Trim(";"))
+        Log.Operation(ESX_OP_DLVMFILES & "|" & CStr(iCountDiskFiles) & "|" & diskFileList.Trim(";"))
 
         Try
             For i As Integer = 0 To disksArrayList.Count - 1
@@ -225,20 +225,20 @@ Public Class Backup
                         End If
                         line = reader.ReadLine
                     End While
-                    ' Despite its name, this holds the first extent line, for example RW 41943040 VMFS
-                    ' "vm-flat.vmdk". The quoted part is the file fetched below.
-                    parentFileNameHint = reader.ReadLine
+                    ' The first extent line, for example RW 41943040 VMFS "vm-flat.vmdk". Its quoted part,
+                    ' kept below, is the file fetched.
+                    extentFileName = reader.ReadLine
                     reader.Close()
                     'If we find parentFileNameHint, we replace it and then we download the parent file.
                     If found = True Then
                         ReplaceString(sBackupPath & "\" & GetFileName(disksArrayList(i)), fileSearch, diskFile)
                     End If
                     If abortCheck Then Exit Sub
-                    parentFileNameHint = parentFileNameHint.Substring(parentFileNameHint.IndexOf(ControlChars.Quote) + 1, parentFileNameHint.LastIndexOf(ControlChars.Quote) - parentFileNameHint.IndexOf(ControlChars.Quote) - 1)
-                    CheckName(strHost, sDirectoryDiskName, parentFileNameHint, sDatacenter, sDatastoreDisk)
-                    url = "https://" & strHost & "/folder/" & sDirectoryDiskName & "/" & parentFileNameHint & "?dcPath=" & sDatacenter & "&dsName=" & sDatastoreDisk
-                    SDK.DownloadFile(url, sBackupPath & "\" & parentFileNameHint)
-                    dsXML.Tables(cli_vmname).Rows.Add(New String() {parentFileNameHint, sDatastoreDisk, sDatacenter})
+                    extentFileName = extentFileName.Substring(extentFileName.IndexOf(ControlChars.Quote) + 1, extentFileName.LastIndexOf(ControlChars.Quote) - extentFileName.IndexOf(ControlChars.Quote) - 1)
+                    CheckName(strHost, sDirectoryDiskName, extentFileName, sDatacenter, sDatastoreDisk)
+                    url = "https://" & strHost & "/folder/" & sDirectoryDiskName & "/" & extentFileName & "?dcPath=" & sDatacenter & "&dsName=" & sDatastoreDisk
+                    SDK.DownloadFile(url, sBackupPath & "\" & extentFileName)
+                    dsXML.Tables(cli_vmname).Rows.Add(New String() {extentFileName, sDatastoreDisk, sDatacenter})
                 End If
             Next
         Finally
@@ -276,8 +276,8 @@ Public Class Backup
             ' Returns False and records error 17 with the host's message; the caller then stops
             ' the backup.
             If currentSnapState = "error" Then
-                Dim facts As LocalizedMethodFault = cb.getServiceUtil().GetDynamicProperty(_snapTaskMor, "info.error")
-                Log.Operation(ESX_OP_OER & "|" & ERR_SNAPSHOT & "|" & facts.localizedMessage)
+                Dim fault As LocalizedMethodFault = cb.getServiceUtil().GetDynamicProperty(_snapTaskMor, "info.error")
+                Log.Operation(ESX_OP_OER & "|" & ERR_SNAPSHOT & "|" & fault.localizedMessage)
                 iErrorType = ERR_SNAPSHOT
                 Return False
             End If
@@ -294,7 +294,7 @@ Public Class Backup
 
     Public Shared Sub VirtualMachineBackup()
 
-        Dim serviceContent As String
+        Dim serverFullName As String
         Dim sVersion As String
         Dim keep As Integer
         'For snapshots
@@ -333,9 +333,9 @@ Public Class Backup
         End Try
 
         Try
-            serviceContent = Esxtool.cb.getConnection()._sic.about.fullName
+            serverFullName = Esxtool.cb.getConnection()._sic.about.fullName
             If abortCheck Then Exit Sub
-            Log.Operation(ESX_OP_CONNECTED & "|" & cli_url.Host & "|" & serviceContent)
+            Log.Operation(ESX_OP_CONNECTED & "|" & cli_url.Host & "|" & serverFullName)
 
             If abortCheck Then Exit Sub
             Log.Operation(ESX_OP_SEARCHINGVM & "|" & cli_vmname)
@@ -471,7 +471,7 @@ Public Class Backup
         If abortCheck Then Exit Sub
 
         'And finally, if we get here... we write the whole XML file.
-        dsXML.Tables(cli_vmname & "_info").Rows.Add(New String() {serviceContent, sVersion})
+        dsXML.Tables(cli_vmname & "_info").Rows.Add(New String() {serverFullName, sVersion})
         ' Written last; its presence is what marks this folder as a finished backup.
         dsXML.WriteXml(sBackupPath & "\UraniumBackup_" & cli_vmname & ".xml")
         If abortCheck Then Exit Sub

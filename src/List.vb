@@ -21,8 +21,8 @@ Public Class List
     ''' written as it is.
     ''' </summary>
     Private Shared Function hostsystemConnectionState(ByVal _hostsystem As ManagedObjectReference) As Integer
-        Dim vmState As String = Esxtool.cb.getServiceUtil.GetDynamicProperty(_hostsystem, "summary.runtime.connectionState").ToString
-        Select Case vmState
+        Dim hostState As String = Esxtool.cb.getServiceUtil.GetDynamicProperty(_hostsystem, "summary.runtime.connectionState").ToString
+        Select Case hostState
             Case "connected"
                 Return HOST_CONNECTED
             Case "disconnected"
@@ -115,8 +115,8 @@ Public Class List
 
     Public Shared Sub listrestore()
         Dim hostsystems As New ArrayList
-        Dim fullvmarray As ManagedObjectReference() = Nothing
-        Dim vmnamestate As New ArrayList
+        Dim datastorearray As ManagedObjectReference() = Nothing
+        Dim datastorenameid As New ArrayList
         Dim fullnamestate As New ArrayList
 
         Log.Operation("Connessione al server vSphere " & Esxtool.cli_url.Host & " in corso...")
@@ -135,12 +135,12 @@ Public Class List
         For Each thishostsystem In hostsystems
             ' Each datastore contributes "name|id", so the joined list alternates names and ids in
             ' the same way as the backup list.
-            fullvmarray = CType(Esxtool.cb.getServiceUtil.GetDynamicProperty(thishostsystem(0), "datastore"), ManagedObjectReference())
-            For Each vm In fullvmarray
-                vmnamestate.Add(Esxtool.cb.getServiceUtil.GetDynamicProperty(vm, "info.name") & "|" & vm.Value)
+            datastorearray = CType(Esxtool.cb.getServiceUtil.GetDynamicProperty(thishostsystem(0), "datastore"), ManagedObjectReference())
+            For Each datastore In datastorearray
+                datastorenameid.Add(Esxtool.cb.getServiceUtil.GetDynamicProperty(datastore, "info.name") & "|" & datastore.Value)
             Next
-            fullnamestate.Add(vmnamestate.ToArray)
-            vmnamestate.Clear()
+            fullnamestate.Add(datastorenameid.ToArray)
+            datastorenameid.Clear()
         Next
 
         Dim i As Integer

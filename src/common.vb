@@ -61,13 +61,13 @@ Public Class Common
     ''' Reads the whole file into memory, replaces every match, and rewrites the file.
     ''' </summary>
     Public Shared Sub ReplaceString(ByVal filepath As String, ByVal oldstring As String, ByVal newstring As String)
-        Dim filename As String = String.Empty
+        Dim content As String = String.Empty
         Dim str_stream As StreamReader = File.OpenText(filepath)
-        filename = str_stream.ReadToEnd()
+        content = str_stream.ReadToEnd()
         str_stream.Close()
-        filename = filename.Replace(oldstring, newstring)
+        content = content.Replace(oldstring, newstring)
         Dim write_stream As StreamWriter = File.CreateText(filepath)
-        write_stream.Write(filename)
+        write_stream.Write(content)
         write_stream.Close()
     End Sub
 
@@ -90,11 +90,11 @@ Public Class Common
     ''' </summary>
     Public Shared Sub CheckName(ByVal ParamArray objectName() As String)
         For Each name As String In objectName
-            Dim nameABS() As String = {"+", "&", "#", "%"}
-            For Each nameRel As String In nameABS
-                If name.Contains(nameRel) Then
+            Dim invalidChars() As String = {"+", "&", "#", "%"}
+            For Each invalidChar As String In invalidChars
+                If name.Contains(invalidChar) Then
                     Esxtool.iErrorType = Esxtool.ERR_NOTVALIDCHARACTERS
-                    Throw New Exception("Invalid char: " & Chr(34) & nameRel & Chr(34) & " in " & Chr(34) & name & Chr(34))
+                    Throw New Exception("Invalid char: " & Chr(34) & invalidChar & Chr(34) & " in " & Chr(34) & name & Chr(34))
                 End If
             Next
             

@@ -19,14 +19,14 @@ Public Class Restore
         Dim myReader As StreamReader
         Dim writer As StreamWriter
         Dim strSN As String = String.Empty
-        Dim uri As String = String.Empty
+        Dim moid As String = String.Empty
         ' The file manager's moid differs between a host and a management server.
         If str_serverType = "ESX" Then
-            uri = "ha%2dnfc%2dfile%2dmanager"
+            moid = "ha%2dnfc%2dfile%2dmanager"
         ElseIf str_serverType = "vCenter" Then
-            uri = "FileManager"
+            moid = "FileManager"
         End If
-        Dim moUri = cb.get_option("url").Replace("sdk", "mob") & "/?moid=" & uri & "&method=" & method
+        Dim moUri = cb.get_option("url").Replace("sdk", "mob") & "/?moid=" & moid & "&method=" & method
         Dim wRequest = DirectCast(WebRequest.Create(moUri), HttpWebRequest)
         wRequest.Credentials = New NetworkCredential(cli_username, cli_password)
         ' The same cookie jar goes on both requests so the POST runs in the session the nonce was
@@ -81,11 +81,11 @@ Public Class Restore
     ''' created. Files are uploaded before registration.
     ''' </summary>
     Public Shared Sub VirtualMachineRestore()
-        Dim hpCurrentDs, newVM, folderContent, resourcepoolContent, targetVM, computeResource As VimApi.ManagedObjectReference
+        Dim datacenterMor, registerTask, vmFolder, resourcePool, hostMor, computeResource As VimApi.ManagedObjectReference
         Dim lPath As String
         Dim srcFileName As String = String.Empty
         Dim tarFileName As String
-        Dim ContentType As String
+        Dim apiType As String
         Dim fileRow As Object
         Dim listFile() As String
         Dim strFolder As String
@@ -141,10 +141,10 @@ checkLocalDir:
             Exit Sub
         End If
         ' Must run before FileManager, which picks its moid from str_serverType.
-        ContentType = GetContentAbout("apiType")
-        If ContentType.Contains("HostAgent") Then
+        apiType = GetContentAbout("apiType")
+        If apiType.Contains("HostAgent") Then
             str_serverType = "ESX"
-        ElseIf ContentType.Contains("VirtualCenter") Then
+        ElseIf apiType.Contains("VirtualCenter") Then
             str_serverType = "vCenter"
         End If
         If abortCheck Then Exit Sub
@@ -205,23 +205,23 @@ checkLocalDir:
             If abortCheck Then Exit Sub
             Log.Operation(ESX_OP_CONNECTED & "|" & cli_url.Host & "|" & about)
             If abortCheck Then Exit Sub
-            hpCurrentDs = New VimApi.ManagedObjectReference
-            hpCurrentDs.type = "Datacenter"
-            hpCurrentDs.Value = cli_datacenter_value
+            datacenterMor = New VimApi.ManagedObjectReference
+            datacenterMor.type = "Datacenter"
+            datacenterMor.Value = cli_datacenter_value
             If abortCheck Then Exit Sub
-            targetVM = New VimApi.ManagedObjectReference
-            targetVM.type = "HostSystem"
-            targetVM.Value = cli_hostsystem_value
+            hostMor = New VimApi.ManagedObjectReference
+            hostMor.type = "HostSystem"
+            hostMor.Value = cli_hostsystem_value
             ' A host's parent is its compute resource, which supplies the resource pool.
-            computeResource = cb.getServiceUtil().GetMoRefProp(targetVM, "parent")
-            resourcepoolContent = cb.getServiceUtil().GetMoRefProp(computeResource, "resourcePool")
+            computeResource = cb.getServiceUtil().GetMoRefProp(hostMor, "parent")
+            resourcePool = cb.getServiceUtil().GetMoRefProp(computeResource, "resourcePool")
             'Define the folder to register the VM
-            folderContent = cb.getServiceUtil().GetMoRefProp(hpCurrentDs, "vmFolder")
+            vmFolder = cb.getServiceUtil().GetMoRefProp(datacenterMor, "vmFolder")
             If abortCheck Then Exit Sub
             Log.Operation(ESX_OP_REGVM & "|" & cli_vmname)
             'Perform VM registration task
-            newVM = cb.getConnection()._service.RegisterVM_Task(folderContent, "[" & cli_datastore & "] " & cli_vmname & "/" & Path.GetFileName(srcFileName), cli_vmname, False, resourcepoolContent, targetVM)
-            cb.getServiceUtil().WaitForTask(newVM)
+            registerTask = cb.getConnection()._service.RegisterVM_Task(vmFolder, "[" & cli_datastore & "] " & cli_vmname & "/" & Path.GetFileName(srcFileName), cli_vmname, False, resourcePool, hostMor)
+            cb.getServiceUtil().WaitForTask(registerTask)
             If abortCheck Then Exit Sub
             Log.Operation(ESX_OP_REGVMDONE & "|" & cli_vmname)
             If abortCheck Then Exit Sub
